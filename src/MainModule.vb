@@ -8,17 +8,17 @@ Imports System.Text.RegularExpressions
 Module MainModule
 
     Sub Main(ByVal args() As String)
-        Dim loginstance As String = args(0)
+        Dim loginstance As String = If(args.Length > 0, args(0), "")
         Dim userDir As String
         Dim userName As String
         Dim profileRoot As String
         Dim apExpressDir As DirectoryInfo
 
         userDir = GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
-        ' The local application data path is split around the current user name, used as a regex
-        ' pattern. For example, "C:\Docs\X\Local\AppData" gives profileRoot "C:\Docs\" and
+        ' The local application data path is split around the current user name, matched as
+        ' plain text. For example, "C:\Docs\X\Local\AppData" gives profileRoot "C:\Docs\" and
         ' userName "\Local\AppData", so each profile folder is rebuilt as root + name + suffix.
-        Dim splitApData() As String = Regex.Split(userDir, Environment.UserName)
+        Dim splitApData() As String = Regex.Split(userDir, Regex.Escape(Environment.UserName))
         profileRoot = splitApData(0)
         userName = splitApData(1)
         apExpressDir = New DirectoryInfo(profileRoot)
@@ -56,6 +56,7 @@ Module MainModule
             keywords(j) = sr.ReadLine
             j += 1
         End While
+        sr.Close()
         Dim fullDigitsInRecord As Integer = j
 
         ' Rebuilds the database's folder so that oldlog.adi is written beside the copy in Old.
@@ -71,40 +72,40 @@ Module MainModule
 
         Dim logadifullfilename As String = dbpath & "\oldlog.adi"
 
-        Dim log As New StreamWriter(logadifullfilename)
-        log.Write("Log export from Airlink Express by N0CALL" & vbCrLf & "<EOH>" & vbCrLf)
+        Using log As New StreamWriter(logadifullfilename)
+            log.Write("Log export from Airlink Express by N0CALL" & vbCrLf & "<EOH>" & vbCrLf)
 
-        Dim dAdpt As OleDbDataAdapter
-        Dim dCon As OleDbConnection
-        Dim dTable As DataTable
-        Dim dRow As DataRow
+            Dim dAdpt As OleDbDataAdapter
+            Dim dCon As OleDbConnection
+            Dim dTable As DataTable
+            Dim dRow As DataRow
 
-        dCon = New OleDbConnection
-        dCon.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dbFullPath & ";Persist Security Info=True"
-        dAdpt = New OleDbDataAdapter("Select * From logbook", dCon)
-        dTable = New DataTable
-        dAdpt.Fill(dTable)
-        Dim dRows As Integer = dTable.Rows.Count
-        Dim rowCount As Integer = 0
-        For i As Integer = 0 To dRows - 1
-            dRow = dTable.Rows.Item(i)
-            For j = 0 To fullDigitsInRecord - 1
-                Try
-                    If (dRow.Item(keywords(j)).ToString.Length > 0) Then
-                        ' Writes an ADIF field as <NAME:length>value, e.g. "<CALL:5>N0CAL ". A
-                        ' keyword with no matching column throws, and the empty Catch leaves that
-                        ' field out.
-                        log.Write("<" & keywords(j) & ":" & dRow.Item(keywords(j)).ToString.Length.ToString & ">" & dRow.Item(keywords(j)).ToString & " ")
-                    End If
-                Catch ex As Exception
+            dCon = New OleDbConnection
+            dCon.ConnectionString = "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & dbFullPath & ";Persist Security Info=True"
+            dAdpt = New OleDbDataAdapter("Select * From logbook", dCon)
+            dTable = New DataTable
+            dAdpt.Fill(dTable)
+            Dim dRows As Integer = dTable.Rows.Count
+            Dim rowCount As Integer = 0
+            For i As Integer = 0 To dRows - 1
+                dRow = dTable.Rows.Item(i)
+                For j = 0 To fullDigitsInRecord - 1
+                    Try
+                        If (dRow.Item(keywords(j)).ToString.Length > 0) Then
+                            ' Writes an ADIF field as <NAME:length>value, e.g. "<CALL:5>N0CAL ". A
+                            ' keyword with no matching column throws, and the empty Catch leaves that
+                            ' field out.
+                            log.Write("<" & keywords(j) & ":" & dRow.Item(keywords(j)).ToString.Length.ToString & ">" & dRow.Item(keywords(j)).ToString & " ")
+                        End If
+                    Catch ex As Exception
 
-                End Try
+                    End Try
+                Next
+                log.Write("<EOR>" & vbCrLf)
+                rowCount += 1
             Next
-            log.Write("<EOR>" & vbCrLf)
-            rowCount += 1
-        Next
 
-        log.Close()
+        End Using
     End Sub
 
 End Module
