@@ -8,27 +8,27 @@ Imports System.Text.RegularExpressions
 Module MainModule
 
     Sub Main(ByVal args() As String)
-        Dim loginstance As String = If(args.Length > 0, args(0), "")
-        Dim userDir As String
-        Dim userName As String
+        Dim namedProfile As String = If(args.Length > 0, args(0), "")
+        Dim localAppData As String
+        Dim appDataSuffix As String
         Dim profileRoot As String
-        Dim apExpressDir As DirectoryInfo
+        Dim profileRootDir As DirectoryInfo
 
-        userDir = GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
+        localAppData = GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
         ' The local application data path is split around the current user name, matched as
-        ' plain text. For example, "C:\Docs\X\Local\AppData" gives profileRoot "C:\Docs\" and
-        ' userName "\Local\AppData", so each profile folder is rebuilt as root + name + suffix.
-        Dim splitApData() As String = Regex.Split(userDir, Regex.Escape(Environment.UserName))
+        ' plain text. For example, "C:\Users\X\AppData\Local" gives profileRoot "C:\Users\" and
+        ' appDataSuffix "\AppData\Local", so each profile folder is rebuilt as root + name + suffix.
+        Dim splitApData() As String = Regex.Split(localAppData, Regex.Escape(Environment.UserName))
         profileRoot = splitApData(0)
-        userName = splitApData(1)
-        apExpressDir = New DirectoryInfo(profileRoot)
+        appDataSuffix = splitApData(1)
+        profileRootDir = New DirectoryInfo(profileRoot)
 
-        For Each aDir As DirectoryInfo In apExpressDir.GetDirectories
-            Dim apDir As String = profileRoot & aDir.Name & userName & "\" & "Airlink Express"
+        For Each profileDir As DirectoryInfo In profileRootDir.GetDirectories
+            Dim apDir As String = profileRoot & profileDir.Name & appDataSuffix & "\" & "Airlink Express"
             Try
                 ' The profile named by args(0) is not copied again; its existing Old copy is
                 ' exported.
-                If aDir.Name = loginstance Then
+                If profileDir.Name = namedProfile Then
                     ExportLogToADIF(apDir & "\Old\" & "logbook.mdb", apDir)
                 Else
                     If (System.IO.Directory.Exists(apDir)) Then
@@ -48,8 +48,8 @@ Module MainModule
 
     End Sub
 
-    Private Sub ExportLogToADIF(ByVal dbFullPath As String, ByVal userDir As String)
-        Dim sr As New StreamReader(userDir & "\ADIF2keywords.txt")
+    Private Sub ExportLogToADIF(ByVal dbFullPath As String, ByVal apDir As String)
+        Dim sr As New StreamReader(apDir & "\ADIF2keywords.txt")
         Dim keywords(150) As String
         Dim j As Integer = 0
         While (sr.Peek <> -1)
@@ -57,7 +57,7 @@ Module MainModule
             j += 1
         End While
         sr.Close()
-        Dim fullDigitsInRecord As Integer = j
+        Dim keywordCount As Integer = j
 
         ' Rebuilds the database's folder so that oldlog.adi is written beside the copy in Old.
         Dim splitResult() As String = dbFullPath.Split("\"c)
@@ -89,7 +89,7 @@ Module MainModule
             Dim rowCount As Integer = 0
             For i As Integer = 0 To dRows - 1
                 dRow = dTable.Rows.Item(i)
-                For j = 0 To fullDigitsInRecord - 1
+                For j = 0 To keywordCount - 1
                     Try
                         If (dRow.Item(keywords(j)).ToString.Length > 0) Then
                             ' Writes an ADIF field as <NAME:length>value, e.g. "<CALL:5>N0CAL ". A
