@@ -61,7 +61,6 @@ Module MainModule
 
         ' Rebuilds the database's folder so that oldlog.adi is written beside the copy in Old.
         Dim splitResult() As String = dbFullPath.Split("\"c)
-        Dim dbname As String = splitResult(splitResult.Length - 1)
         Dim dbpath As String = ""
 
         'Restore the full databasepath.
@@ -85,9 +84,7 @@ Module MainModule
             dAdpt = New OleDbDataAdapter("Select * From logbook", dCon)
             dTable = New DataTable
             dAdpt.Fill(dTable)
-            Dim dRows As Integer = dTable.Rows.Count
-            Dim rowCount As Integer = 0
-            For i As Integer = 0 To dRows - 1
+            For i As Integer = 0 To dTable.Rows.Count - 1
                 dRow = dTable.Rows.Item(i)
                 For j = 0 To keywordCount - 1
                     Try
@@ -102,7 +99,6 @@ Module MainModule
                     End Try
                 Next
                 log.Write("<EOR>" & vbCrLf)
-                rowCount += 1
             Next
 
         End Using
